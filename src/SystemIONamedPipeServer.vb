@@ -1,0 +1,125 @@
+Imports System.IO
+Imports System.IO.Pipes
+Imports System.Text
+Imports System.Threading
+Imports System.Security.AccessControl
+Imports System.Security.Principal
+
+Class SystemIONamedPipeServer
+
+    Private objThread As Thread
+    Private Const ServerName As String = "."
+    Private Const PipeName As String = "LogonManagerToolsPipe"
+    Private Const FullPipeName As String = "\\.\pipe\" + PipeName
+    Private Const BufferSize As Integer = 20000
+
+    Public Shared Sub Run()
+        Dim outBuffer(-1) As Byte
+        Dim bInBuffer(-1) As Byte
+        Dim nResult As Integer
+        Dim sPipeSecurity As PipeSecurity = Nothing
+
+        Dim nPipeServer As NamedPipeServerStream = Nothing
+        Try
+            sPipeSecurity = CreateSystemIOPipeSecurity()
+            If sPipeSecurity Is Nothing Then
+                Exit Try
+            End If
+
+            nPipeServer = New NamedPipeServerStream(PipeName, PipeDirection.InOut, -1,
+                        PipeTransmissionMode.Message, PipeOptions.None, BufferSize, BufferSize,
+                        sPipeSecurity, HandleInheritability.None)
+
+            LogEvents("The named pipe '\\.\pipe\" + PipeName + "' has been created", 8, "LogonManagerTools", EventLogEntryType.Information, "Application")
+
+            LogEvents("Waiting for the client's connection...", 8, "LogonManagerTools", EventLogEntryType.Information, "Application")
+            Dim bNIn() As Byte
+            Dim nInLen As Integer
+            Dim nOutLen As Integer
+            Dim bInLen() As Byte
+            While True
+                nPipeServer.WaitForConnection()
+                LogEvents("Client is connected.", 8, "LogonManagerTools", EventLogEntryType.Information, "Application")
+
+                Dim sInBuffer As String
+
+                Dim byteInBuffer() As Byte = New Byte(-1) {}
+                Do
+                    Dim byteRead(BufferSize - 1) As Byte
+                    Dim nRead As Integer = byteRead.Length
+                    ' Read the request from the client. 
+                    nResult = nPipeServer.Read(byteRead, 0, nRead)
+                    AppendArrayByte(byteInBuffer, byteRead)
+                Loop Until nPipeServer.IsMessageComplete() = True
+
+                ReDim bInLen(3)
+                If byteInBuffer.Length > 3 Then
+                    nInLen = BitConverter.ToInt32(byteInBuffer, 0)
+                Else
+                    nInLen = 0
+                End If
+                If nInLen < 0 OrElse nInLen > byteInBuffer.Length - 8 Then
+                    nInLen = 0
+                End If
+                ReDim bNIn(nInLen - 1)
+                Array.Copy(byteInBuffer, 4, bNIn, 0, nInLen)
+
+                If byteInBuffer.Length > 4 + nInLen + 3 Then
+                    nOutLen = BitConverter.ToInt32(byteInBuffer, 4 + nInLen)
+                Else
+                    nOutLen = 0
+                End If
+                If nOutLen < 0 OrElse nOutLen > byteInBuffer.Length - 8 - nInLen Then
+                    nOutLen = 0
+                End If
+                ReDim bInBuffer(nOutLen - 1)
+                Array.Copy(byteInBuffer, 4 + nInLen + 4, bInBuffer, 0, nOutLen)
+
+                sInBuffer = Encoding.Unicode.GetString(bNIn).TrimEnd(ControlChars.NullChar)
+
+                LogEvents("Receive " + CStr(byteInBuffer.Length) + " bytes from client: " + sInBuffer, 8, "LogonManagerTools", EventLogEntryType.Information, "Application")
+
+                nResult = PerformCustomAction(sInBuffer, bInBuffer, outBuffer)
+
+                If sInBuffer = "-GETRBL" Then
+                    Dim nWriteLen As Integer = outBuffer.Length
+                    nPipeServer.Write(outBuffer, 0, nWriteLen)
+                    nPipeServer.WaitForPipeDrain()
+                End If
+                nPipeServer.Disconnect()
+            End While
+
+        Catch ex As Exception
+            LogEvents("The server throws the error: " + ex.Message, 1, "LogonManagerTools", EventLogEntryType.Error, "Application")
+        End Try
+
+        If Not nPipeServer Is Nothing Then
+            nPipeServer.Close()
+            nPipeServer = Nothing
+        End If
+
+        If Not sPipeSecurity Is Nothing Then
+            sPipeSecurity = Nothing
+        End If
+
+    End Sub
+
+    Private Shared Function CreateSystemIOPipeSecurity() As PipeSecurity
+        Dim oPipeSecurity As New PipeSecurity()
+
+        Dim sid As New SecurityIdentifier(WellKnownSidType.AuthenticatedUserSid, Nothing)
+        oPipeSecurity.SetAccessRule(New PipeAccessRule(sid, PipeAccessRights.ReadWrite, AccessControlType.Allow))
+
+        sid = New SecurityIdentifier(WellKnownSidType.LocalSystemSid, Nothing)
+        oPipeSecurity.AddAccessRule(New PipeAccessRule(sid, PipeAccessRights.FullControl, AccessControlType.Allow))
+
+        Return oPipeSecurity
+    End Function
+
+    Public Sub ReceiveAndProcess()
+        Dim connToClient As New ThreadStart(AddressOf Run)
+        objThread = New Thread(connToClient)
+        objThread.Start()
+    End Sub
+
+End Class
