@@ -34,12 +34,12 @@ Module ModCustomActions
         ElseIf Left(sAction, 6).ToUpper = "-SETWL" Then
             _sActionName = "SETWL"
             _sAppName = ""
-            _iLaunchResult = LaunchLMCustomAction(_sActionName, _iSID, _sAppName)
+            _iLaunchResult = ModMain.LaunchLMCustomAction(_sActionName, _iSID, _sAppName)
 
         ElseIf Left(sAction, 8).ToUpper = "-RESETWL" Then
             _sActionName = "RESETWL"
             _sAppName = ""
-            _iLaunchResult = LaunchLMCustomAction(_sActionName, _iSID, _sAppName)
+            _iLaunchResult = ModMain.LaunchLMCustomAction(_sActionName, _iSID, _sAppName)
 
         ElseIf Left(sAction, 11).ToUpper = "-LAUNCHAPP " Then
             _sTargetPath = Microsoft.VisualBasic.Right(sAction, sAction.Length - 11)
@@ -71,7 +71,7 @@ Module ModCustomActions
         ElseIf Left(sAction, 4).ToUpper = "-X00" Then
             _sActionName = Mid(sAction, 2, 4).ToUpper
             _sAppName = Mid(sAction, 7)
-            _iLaunchResult = LaunchLMCustomAction(_sActionName, True, _sAppName)
+            _iLaunchResult = ModMain.LaunchLMCustomAction(_sActionName, True, _sAppName)
 
         Else
             _iResult = -2

@@ -10,6 +10,16 @@ Module ModGlobals
     Public Const gbWriteToWindowsEventLog As Boolean = True
     Public Const gbWriteToLogFile As Boolean = False
 
+    'event source and log name
+    Public Const gsSERVICE_NAME As String = "LogonManagerTools"
+    Public Const gsAPPLICATION As String = "Application"
+
+    'levels handed to LogEvents, which writes only levels of 1 or less
+    Public Const EVENTLOG_ERROR_TYPE As Integer = 1
+    Public Const EVENTLOG_INFO_TYPE As Integer = 4
+    Public Const EVENTLOG_DEBUG As Integer = 8
+    Public Const EVENTLOG_DETAIL_DEBUG As Integer = 9
+
     'INSR blob table
     Public goBlobInRam As New ClsBlobInRam
     Public goRegPerms As New ClsRegPerms
