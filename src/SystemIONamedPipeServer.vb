@@ -119,6 +119,7 @@ Class SystemIONamedPipeServer
     Public Sub ReceiveAndProcess()
         Dim connToClient As New ThreadStart(AddressOf Run)
         objThread = New Thread(connToClient)
+        objThread.IsBackground = True
         objThread.Start()
     End Sub
 

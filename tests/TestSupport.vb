@@ -34,6 +34,26 @@ Module TestSupport
         Return String.Concat(Directory.GetFiles(sEventLog, "*.log", SearchOption.AllDirectories).Select(Function(f) File.ReadAllText(f)))
     End Function
 
+    Public ReadOnly sLockFile As String = "/tmp/LogonManagerTools.exe.lock"
+
+    Public Function ServiceRunning() As Boolean
+        Return File.Exists(sLockFile) AndAlso Directory.Exists("/proc/" & File.ReadAllText(sLockFile).Trim())
+    End Function
+
+    'starts the service under mono-service as the README does, and waits for its pipe
+    Public Sub StartService()
+        Process.Start("mono-service", """" & sProgram & """").WaitForExit()
+        Assert.True(WaitFor(Function() File.Exists("/tmp/CoreFxPipe_LogonManagerToolsPipe") AndAlso ServiceRunning()))
+    End Sub
+
+    Public Sub StopService()
+        If ServiceRunning() Then
+            Dim sPid As String = File.ReadAllText(sLockFile).Trim()
+            Process.Start("kill", sPid).WaitForExit()
+            Assert.True(WaitFor(Function() Not Directory.Exists("/proc/" & sPid), 20))
+        End If
+    End Sub
+
     Public Function WaitFor(ByVal fCondition As Func(Of Boolean), Optional ByVal iSeconds As Integer = 15) As Boolean
         Dim tEnd As DateTime = DateTime.Now.AddSeconds(iSeconds)
         Do Until fCondition()
