@@ -169,6 +169,12 @@ ByRef pBytesReturned As Int32) As Boolean
         ' build thread listener connection 
         oPipeServer.ReceiveAndProcess()
 
+        'run the hidden form's message pump on a thread of its own
+        Dim oMessagePump As New Thread(AddressOf RunMessagePump)
+        oMessagePump.IsBackground = True
+        oMessagePump.SetApartmentState(ApartmentState.STA)
+        oMessagePump.Start()
+
     End Sub
 
     Public Sub RunMessagePump()

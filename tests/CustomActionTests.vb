@@ -60,7 +60,9 @@ Public Class CustomActionTests
 
     <Fact>
     Public Sub UnknownArgumentIsWrittenToTheEventLog()
-        Assert.Contains("Invalid command line argument.", RunProgram(NewFolder(), "-Q"))
+        Dim sEventLog As String = NewFolder()
+        RunProgram(sEventLog, "-Q")
+        Assert.Contains("Invalid command line argument.", EventLogText(sEventLog))
     End Sub
 
 End Class

@@ -18,15 +18,17 @@ Module TestSupport
         Return BitConverter.GetBytes(bText.Length).Concat(bText).ToArray()
     End Function
 
-    'runs LogonManagerTools.exe with its event log written under sEventLog; returns all entries
+    'runs LogonManagerTools.exe with its event log written under sEventLog; returns what it printed
     Public Function RunProgram(ByVal sEventLog As String, ByVal ParamArray args() As String) As String
         Dim oInfo As New ProcessStartInfo("mono", """" & sProgram & """ " & String.Join(" ", args))
         oInfo.UseShellExecute = False
+        oInfo.RedirectStandardOutput = True
         oInfo.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & sEventLog
         Using oProc As Process = Process.Start(oInfo)
+            Dim sOutput As String = oProc.StandardOutput.ReadToEnd()
             Assert.True(oProc.WaitForExit(60000))
+            Return sOutput
         End Using
-        Return EventLogText(sEventLog)
     End Function
 
     Public Function EventLogText(ByVal sEventLog As String) As String
