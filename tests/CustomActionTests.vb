@@ -22,9 +22,7 @@ Public Class CustomActionTests
     <Fact>
     Public Sub KillEndsEveryProcessOfThatName()
         Dim sName As String = "lmtk" & New Random().Next(1000, 9999).ToString
-        Dim sCopy As String = Path.Combine(NewFolder(), sName)
-        File.Copy("/bin/sleep", sCopy)
-        Process.Start("chmod", "+x " & sCopy).WaitForExit()
+        Dim sCopy As String = SleepProgram(sName)
         Dim oProcs() As Process = {Process.Start(sCopy, "60"), Process.Start(sCopy, "60")}
         ModGlobals.gsThisMachineName = Environment.MachineName
         PerformCustomAction("-K " & sName, New Byte() {}, Nothing)

@@ -53,9 +53,7 @@ Public Class SessionTests
 
     <Fact>
     Public Sub CardTimerLogsOffMonitoredUsersWithoutTheCardProcess()
-        Dim sCardProcess As String = Path.Combine(NewFolder(), "scisma12")
-        File.Copy("/bin/sleep", sCardProcess)
-        Process.Start("chmod", "+x " & sCardProcess).WaitForExit()
+        Dim sCardProcess As String = SleepProgram("scisma12")
         Using oCard As Process = Process.Start(sCardProcess, "60")
             ModGlobals.goLogoffUser.ClearAllUsersCardMonitoring()
             PerformCustomAction("-CHECKCARDMON OFFICE\alice", New Byte() {}, Nothing)

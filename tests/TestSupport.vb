@@ -12,6 +12,14 @@ Module TestSupport
         Return sFolder
     End Function
 
+    'a copy of sleep that runs under the process name sName
+    Public Function SleepProgram(ByVal sName As String) As String
+        Dim sCopy As String = Path.Combine(NewFolder(), sName)
+        File.Copy("/bin/sleep", sCopy)
+        Process.Start("chmod", "+x " & sCopy).WaitForExit()
+        Return sCopy
+    End Function
+
     'a length-prefixed Unicode field, as the pipe's clients send a certificate id or file name
     Public Function Field(ByVal sText As String) As Byte()
         Dim bText() As Byte = Encoding.Unicode.GetBytes(sText)
