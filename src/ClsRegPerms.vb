@@ -16,9 +16,9 @@ Public Class ClsRegPerms
                 oSecurity = oKey.GetAccessControl(AccessControlSections.All)
                 Dim oRule As RegistryAccessRule
                 If bGrant Then
-                    oRule = New RegistryAccessRule(sAccount, RegistryRights.FullControl, InheritanceFlags.ContainerInherit, PropagationFlags.None, AccessControlType.Allow)
+                    oRule = New RegistryAccessRule(sAccount, RegistryRights.ReadKey Or RegistryRights.WriteKey Or RegistryRights.Delete, InheritanceFlags.ContainerInherit, PropagationFlags.None, AccessControlType.Allow)
                     oSecurity.AddAccessRule(oRule)
-                    oRule = New RegistryAccessRule(sAccount, RegistryRights.FullControl, InheritanceFlags.ObjectInherit, PropagationFlags.InheritOnly, AccessControlType.Allow)
+                    oRule = New RegistryAccessRule(sAccount, RegistryRights.ReadKey Or RegistryRights.WriteKey Or RegistryRights.Delete, InheritanceFlags.ObjectInherit, PropagationFlags.InheritOnly, AccessControlType.Allow)
                     oSecurity.AddAccessRule(oRule)
                 Else
                     oRule = New RegistryAccessRule(sAccount, RegistryRights.TakeOwnership, AccessControlType.Allow)

@@ -54,6 +54,7 @@ ByRef pBytesReturned As Int32) As Boolean
                     Case "-I"
                         newArgs = New String() {sAsmLocation}
                         sMsg = "Service installed sucessfully! Please start it from the Services control panel."
+                        ManagedInstallerClass.InstallHelper(newArgs)
                         Dim objService As New ServiceController
                         objService.ServiceName = "LogonManagerTools.exe"
                         objService.MachineName = Dns.GetHostName()

@@ -38,6 +38,7 @@ Class SystemIONamedPipeClient
             ' The connect function waits for the pipe to become available
             ' for at most the specified time (in ms)
             nPipeClient.Connect(5000)
+            nPipeClient.ReadMode = PipeTransmissionMode.Message
 
             LogEvents("The named pipe \\.\pipe\" + PipeName + " is connected.", 8, "LogonManagerTools", EventLogEntryType.Information, "Application")
 
@@ -62,8 +63,10 @@ Class SystemIONamedPipeClient
                 Do
                     Dim byteRead(BufferSize - 1) As Byte
                     Dim nRead As Integer = byteRead.Length
-                    nLength = nPipeClient.Read(byteRead, 0, nRead)
+                    nRead = nPipeClient.Read(byteRead, 0, nRead)
+                    ReDim Preserve byteRead(nRead - 1)
                     AppendArrayByte(bOut, byteRead)
+                    nLength += nRead
                 Loop Until nPipeClient.IsMessageComplete = True
             Else
                 nLength = 0

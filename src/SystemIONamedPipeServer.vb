@@ -39,53 +39,58 @@ Class SystemIONamedPipeServer
             Dim bInLen() As Byte
             While True
                 nPipeServer.WaitForConnection()
-                LogEvents("Client is connected.", 8, "LogonManagerTools", EventLogEntryType.Information, "Application")
+                Try
+                    LogEvents("Client is connected.", 8, "LogonManagerTools", EventLogEntryType.Information, "Application")
 
-                Dim sInBuffer As String
+                    Dim sInBuffer As String
 
-                Dim byteInBuffer() As Byte = New Byte(-1) {}
-                Do
-                    Dim byteRead(BufferSize - 1) As Byte
-                    Dim nRead As Integer = byteRead.Length
-                    ' Read the request from the client. 
-                    nResult = nPipeServer.Read(byteRead, 0, nRead)
-                    AppendArrayByte(byteInBuffer, byteRead)
-                Loop Until nPipeServer.IsMessageComplete() = True
+                    Dim byteInBuffer() As Byte = New Byte(-1) {}
+                    Do
+                        Dim byteRead(BufferSize - 1) As Byte
+                        Dim nRead As Integer = byteRead.Length
+                        ' Read the request from the client. 
+                        nResult = nPipeServer.Read(byteRead, 0, nRead)
+                        ReDim Preserve byteRead(nResult - 1)
+                        AppendArrayByte(byteInBuffer, byteRead)
+                    Loop Until nPipeServer.IsMessageComplete() = True
 
-                ReDim bInLen(3)
-                If byteInBuffer.Length > 3 Then
-                    nInLen = BitConverter.ToInt32(byteInBuffer, 0)
-                Else
-                    nInLen = 0
-                End If
-                If nInLen < 0 OrElse nInLen > byteInBuffer.Length - 8 Then
-                    nInLen = 0
-                End If
-                ReDim bNIn(nInLen - 1)
-                Array.Copy(byteInBuffer, 4, bNIn, 0, nInLen)
+                    ReDim bInLen(3)
+                    If byteInBuffer.Length > 3 Then
+                        nInLen = BitConverter.ToInt32(byteInBuffer, 0)
+                    Else
+                        nInLen = 0
+                    End If
+                    If nInLen < 0 OrElse nInLen > byteInBuffer.Length - 8 Then
+                        nInLen = 0
+                    End If
+                    ReDim bNIn(nInLen - 1)
+                    Array.Copy(byteInBuffer, 4, bNIn, 0, nInLen)
 
-                If byteInBuffer.Length > 4 + nInLen + 3 Then
-                    nOutLen = BitConverter.ToInt32(byteInBuffer, 4 + nInLen)
-                Else
-                    nOutLen = 0
-                End If
-                If nOutLen < 0 OrElse nOutLen > byteInBuffer.Length - 8 - nInLen Then
-                    nOutLen = 0
-                End If
-                ReDim bInBuffer(nOutLen - 1)
-                Array.Copy(byteInBuffer, 4 + nInLen + 4, bInBuffer, 0, nOutLen)
+                    If byteInBuffer.Length > 4 + nInLen + 3 Then
+                        nOutLen = BitConverter.ToInt32(byteInBuffer, 4 + nInLen)
+                    Else
+                        nOutLen = 0
+                    End If
+                    If nOutLen < 0 OrElse nOutLen > byteInBuffer.Length - 8 - nInLen Then
+                        nOutLen = 0
+                    End If
+                    ReDim bInBuffer(nOutLen - 1)
+                    Array.Copy(byteInBuffer, 4 + nInLen + 4, bInBuffer, 0, nOutLen)
 
-                sInBuffer = Encoding.Unicode.GetString(bNIn).TrimEnd(ControlChars.NullChar)
+                    sInBuffer = Encoding.Unicode.GetString(bNIn).TrimEnd(ControlChars.NullChar)
 
-                LogEvents("Receive " + CStr(byteInBuffer.Length) + " bytes from client: " + sInBuffer, 8, "LogonManagerTools", EventLogEntryType.Information, "Application")
+                    LogEvents("Receive " + CStr(byteInBuffer.Length) + " bytes from client: " + sInBuffer, 8, "LogonManagerTools", EventLogEntryType.Information, "Application")
 
-                nResult = PerformCustomAction(sInBuffer, bInBuffer, outBuffer)
+                    nResult = PerformCustomAction(sInBuffer, bInBuffer, outBuffer)
 
-                If sInBuffer = "-GETRBL" Then
-                    Dim nWriteLen As Integer = outBuffer.Length
-                    nPipeServer.Write(outBuffer, 0, nWriteLen)
-                    nPipeServer.WaitForPipeDrain()
-                End If
+                    If sInBuffer = "-GETRBL" Then
+                        Dim nWriteLen As Integer = outBuffer.Length
+                        nPipeServer.Write(outBuffer, 0, nWriteLen)
+                        nPipeServer.WaitForPipeDrain()
+                    End If
+                Catch ex As Exception
+                    LogEvents("The server throws the error: " + ex.Message, 1, "LogonManagerTools", EventLogEntryType.Error, "Application")
+                End Try
                 nPipeServer.Disconnect()
             End While
 

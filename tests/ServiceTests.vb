@@ -10,10 +10,10 @@ Public Class ServiceTests
     End Function
 
     <Fact>
-    Public Sub InstallStartsTheStoppedServiceAndLeavesItRunning()
+    Public Sub InstallRunsTheInstallerAndStartsTheStoppedService()
         StopService()
         Try
-            RunProgram(NewFolder(), "-I")
+            Assert.Contains("OnAfterInstall", RunProgram(NewFolder(), "-I"))
             Assert.True(ServiceRunning())
             Assert.True(PipeAnswers())
             Dim sPid As String = File.ReadAllText(sLockFile)

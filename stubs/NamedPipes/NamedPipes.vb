@@ -2,7 +2,8 @@
 ' references it where it is not built on Windows, and its pipe classes then find these ones first.
 ' Each Write travels as one message (a 4-byte length, then the bytes) over Mono's byte-mode pipe of the
 ' same name; Read returns no more than what is left of the current message, and IsMessageComplete tells
-' when all of it is read. PipeSecurity is Windows' own: it is taken and left.
+' when all of it is read, in message read mode only (a client starts in byte read mode, as on Windows).
+' PipeSecurity is Windows' own: it is taken and left.
 Imports System.IO
 Imports System.IO.Pipes
 
@@ -10,6 +11,7 @@ Public MustInherit Class MessagePipeStream
 
     Protected ReadOnly oPipe As PipeStream
     Private lRemaining As Integer          'bytes of the current message not read yet
+    Public Property ReadMode As PipeTransmissionMode = PipeTransmissionMode.Byte
 
     Protected Sub New(ByVal oBytePipe As PipeStream)
         oPipe = oBytePipe
@@ -45,6 +47,9 @@ Public MustInherit Class MessagePipeStream
 
     Public ReadOnly Property IsMessageComplete As Boolean
         Get
+            If ReadMode <> PipeTransmissionMode.Message Then
+                Throw New InvalidOperationException("ReadMode is not of PipeTransmissionMode.Message.")
+            End If
             Return lRemaining = 0
         End Get
     End Property
@@ -63,6 +68,7 @@ Public Class NamedPipeServerStream
                    ByVal outBufferSize As Integer, ByVal pipeSecurity As PipeSecurity, ByVal inheritability As HandleInheritability)
         MyBase.New(New System.IO.Pipes.NamedPipeServerStream(pipeName, direction, maxNumberOfServerInstances,
                    PipeTransmissionMode.Byte, options, inBufferSize, outBufferSize))
+        ReadMode = transmissionMode
     End Sub
 
     Public Sub WaitForConnection()

@@ -74,10 +74,16 @@ End Class
 
 Public Class ManagedInstallerClass
 
-    'hands on to Mono's installutil, which runs the assembly's installers
+    'hands on to Mono's installutil, which runs the assembly's installers; it takes an argument that
+    'begins with "/" for an option, so the assembly (the last argument) goes by its name, from its folder
     Public Shared Sub InstallHelper(ByVal args() As String)
         Dim sInstallUtil As String = Path.Combine(RuntimeEnvironment.GetRuntimeDirectory(), "installutil.exe")
-        Using oProc As Process = Process.Start("mono", """" & sInstallUtil & """ """ & String.Join(""" """, args) & """")
+        Dim sArgs() As String = CType(args.Clone(), String())
+        sArgs(sArgs.Length - 1) = Path.GetFileName(args(args.Length - 1))
+        Dim oInfo As New ProcessStartInfo("mono", """" & sInstallUtil & """ """ & String.Join(""" """, sArgs) & """")
+        oInfo.UseShellExecute = False
+        oInfo.WorkingDirectory = Path.GetDirectoryName(args(args.Length - 1))
+        Using oProc As Process = Process.Start(oInfo)
             oProc.WaitForExit()
             If oProc.ExitCode <> 0 Then
                 Throw New InvalidOperationException("installutil " & String.Join(" ", args) & " failed with exit code " & oProc.ExitCode.ToString)
