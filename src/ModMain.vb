@@ -56,7 +56,7 @@ ByRef pBytesReturned As Int32) As Boolean
                         sMsg = "Service installed sucessfully! Please start it from the Services control panel."
                         ManagedInstallerClass.InstallHelper(newArgs)
                         Dim objService As New ServiceController
-                        objService.ServiceName = "LogonManagerTools.exe"
+                        objService.ServiceName = ModGlobals.gsSERVICE_NAME
                         objService.MachineName = Dns.GetHostName()
                         ModMain.StartService(objService)
                         objService.Close()
@@ -70,7 +70,7 @@ ByRef pBytesReturned As Int32) As Boolean
                     Case "-STP"
                         sMsg = "Service stopped sucessfully!"
                         Dim objService As New ServiceController
-                        objService.ServiceName = "LogonManagerTools.exe"
+                        objService.ServiceName = ModGlobals.gsSERVICE_NAME
                         objService.MachineName = Dns.GetHostName()
                         ModMain.StopService(objService)
                         objService.Close()
@@ -79,7 +79,7 @@ ByRef pBytesReturned As Int32) As Boolean
                         Return
                     Case "-SMM"
                         sMsg = "Changed start mode of service '" & ModGlobals.gsSERVICE_NAME & "' to 'Disabled'!"
-                        ModMain.ChangeServiceStartMode(Dns.GetHostName(), "LogonManagerTools.exe", "Disabled")
+                        ModMain.ChangeServiceStartMode(Dns.GetHostName(), ModGlobals.gsSERVICE_NAME, "Disabled")
                         'Open Event Log and append status of the service
                         ModEventLogs.LogEvents(sMsg, EVENTLOG_INFO_TYPE, ModGlobals.gsSERVICE_NAME, EventLogEntryType.Information, ModGlobals.gsAPPLICATION)
                         Return

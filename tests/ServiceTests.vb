@@ -36,9 +36,9 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub StartModeIsSetToDisabled()
-        File.Delete("/tmp/LogonManagerTools.exe.startmode")
+        File.Delete("/tmp/LogonManagerTools.startmode")
         RunProgram(NewFolder(), "-SMM")
-        Assert.Equal("Disabled", File.ReadAllText("/tmp/LogonManagerTools.exe.startmode"))
+        Assert.Equal("Disabled", File.ReadAllText("/tmp/LogonManagerTools.startmode"))
     End Sub
 
     <Fact>

@@ -1,7 +1,7 @@
 ' Stand-in for Windows' service manager and WMI, which Mono doesn't have: LogonManagerTools references
 ' it where it is not built on Windows, and ModMain then finds these classes first. The service manager's
-' place is taken by mono-service: a service is the program file named by ServiceName beside the running
-' one, its state is mono-service's lock file /tmp/<ServiceName>.lock, and it is stopped with SIGTERM.
+' place is taken by mono-service: a service is the program file <ServiceName>.exe beside the running
+' one, its state is mono-service's lock file /tmp/<ServiceName>.exe.lock, and it is stopped with SIGTERM.
 ' Win32_Service.ChangeStartMode records the start mode asked for in /tmp/<service name>.startmode.
 Imports System.IO
 Imports System.Management
@@ -22,7 +22,7 @@ Public Class ServiceController
 
     Private ReadOnly Property LockFile As String
         Get
-            Return "/tmp/" & ServiceName & ".lock"
+            Return "/tmp/" & ServiceName & ".exe.lock"
         End Get
     End Property
 
@@ -47,7 +47,7 @@ Public Class ServiceController
 
     Public Sub Start()
         File.Delete(LockFile)                  'mono-service won't start beside the lock file of a dead one
-        Dim sProgram As String = Path.Combine(Path.GetDirectoryName(Assembly.GetEntryAssembly().Location), ServiceName)
+        Dim sProgram As String = Path.Combine(Path.GetDirectoryName(Assembly.GetEntryAssembly().Location), ServiceName & ".exe")
         Process.Start("mono-service", """" & sProgram & """").WaitForExit()
     End Sub
 
