@@ -5,9 +5,6 @@ Public Class ClsLogoffUser
     'upper-case DOMAIN\user of each user checked in for card monitoring, each between DELIMITERs
     Public Shared gsCardMonitoringSessions As String = ""
 
-    Private Const WTSUserName As Int32 = 5
-    Private Const WTSDomainName As Int32 = 7
-
     <StructLayout(LayoutKind.Sequential)> _
     Private Structure WTS_SESSION_INFO
         Dim SessionID As Int32
@@ -20,14 +17,6 @@ ByVal Reserved As Int32, _
 ByVal Version As Int32, _
 ByRef ppSessionInfo As IntPtr, _
 ByRef pCount As Int32) As Boolean
-
-    Private Declare Auto Function WTSQuerySessionInformation Lib "wtsapi32.dll" (ByVal hServer As IntPtr, _
-ByVal sessionId As Int32, _
-ByVal wtsInfoClass As Int32, _
-ByRef ppBuffer As IntPtr, _
-ByRef pBytesReturned As Int32) As Boolean
-
-    Private Declare Auto Sub WTSFreeMemory Lib "wtsapi32.dll" (ByVal pointer As IntPtr)
 
     Private Declare Function WTSLogoffSession Lib "wtsapi32.dll" (ByVal hServer As IntPtr, _
 ByVal SessionId As Int32, _
@@ -48,9 +37,9 @@ ByVal bWait As Boolean) As Boolean
             If WTSEnumerateSessions(IntPtr.Zero, 0, 1, pSessionInfo, lCount) Then
                 For i = 0 To lCount - 1
                     tSession = CType(Marshal.PtrToStructure(New IntPtr(pSessionInfo.ToInt64 + i * Marshal.SizeOf(GetType(WTS_SESSION_INFO))), GetType(WTS_SESSION_INFO)), WTS_SESSION_INFO)
-                    sUser = QuerySessionString(tSession.SessionID, WTSUserName)
+                    sUser = QuerySessionString(tSession.SessionID, ModMain.WTS_INFO_CLASS.WTSUserName)
                     If sUser.Length > 0 Then
-                        sDomain = QuerySessionString(tSession.SessionID, WTSDomainName)
+                        sDomain = QuerySessionString(tSession.SessionID, ModMain.WTS_INFO_CLASS.WTSDomainName)
                         If sDomain.Length > 0 Then
                             sUser = sDomain & "\" & sUser
                         End If
@@ -60,7 +49,7 @@ ByVal bWait As Boolean) As Boolean
                     End If
                     dSessions(sUser) = tSession.SessionID
                 Next
-                WTSFreeMemory(pSessionInfo)
+                ModMain.WTSFreeMemory(pSessionInfo)
             End If
             GetUserSessions = lUsers
         Catch ex As Exception
@@ -72,15 +61,15 @@ ByVal bWait As Boolean) As Boolean
         ModGlobals.glUserCount = lUsers
     End Function
 
-    Private Function QuerySessionString(ByVal lSessionId As Int32, ByVal lInfoClass As Int32) As String
+    Private Function QuerySessionString(ByVal lSessionId As Int32, ByVal lInfoClass As ModMain.WTS_INFO_CLASS) As String
         Dim pBuffer As IntPtr
         Dim lBytes As Int32
         QuerySessionString = ""
-        If WTSQuerySessionInformation(IntPtr.Zero, lSessionId, lInfoClass, pBuffer, lBytes) Then
+        If ModMain.WTSQuerySessionInformation(IntPtr.Zero, lSessionId, lInfoClass, pBuffer, lBytes) Then
             If lBytes > 1 Then
                 QuerySessionString = Marshal.PtrToStringAuto(pBuffer)
             End If
-            WTSFreeMemory(pBuffer)
+            ModMain.WTSFreeMemory(pBuffer)
         End If
     End Function
 

@@ -14,13 +14,13 @@ Public Class ModMain
 
     Private components As System.ComponentModel.Container
 
-    Private Declare Auto Function WTSQuerySessionInformation Lib "Wtsapi32.dll" (ByVal hServer As IntPtr, _
+    Friend Declare Auto Function WTSQuerySessionInformation Lib "Wtsapi32.dll" (ByVal hServer As IntPtr, _
 ByVal sessionId As Int32, _
 ByVal wtsInfoClass As WTS_INFO_CLASS, _
 ByRef ppBuffer As IntPtr, _
 ByRef pBytesReturned As Int32) As Boolean
 
-    Private Declare Auto Sub WTSFreeMemory Lib "Wtsapi32.dll" (ByVal pointer As IntPtr)
+    Friend Declare Auto Sub WTSFreeMemory Lib "Wtsapi32.dll" (ByVal pointer As IntPtr)
 
     Private Declare Function WTSQueryUserToken Lib "wtsapi32.dll" Alias "WTSQueryUserToken" _
      (ByVal SessionId As Integer, ByRef phToken As IntPtr) As Boolean
@@ -374,7 +374,7 @@ ByRef pBytesReturned As Int32) As Boolean
         End Try
     End Sub
 
-    Private Enum WTS_INFO_CLASS As Integer
+    Friend Enum WTS_INFO_CLASS As Integer
         WTSInitialProgram
         WTSApplicationName
         WTSWorkingDirectory
