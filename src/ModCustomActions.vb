@@ -98,7 +98,7 @@ Module ModCustomActions
 
         Catch sEx
 
-            LogEvents("Exception error while attempting to kill process '" & sProcessName & "': " & sEx.Message, 1, AppName, EventLogEntryType.Error)
+            LogEvents("Exception error while attempting to kill process '" & sProcessName & "': " & sEx.Message, EVENTLOG_ERROR_TYPE, AppName, EventLogEntryType.Error)
         End Try
 
         Return _bKilled
@@ -120,7 +120,7 @@ Module ModCustomActions
 
         Catch sEx
 
-            LogEvents("Exception error while attempting to launch process '" & sTargetPath & "': " & sEx.Message, 1, AppName, EventLogEntryType.Error)
+            LogEvents("Exception error while attempting to launch process '" & sTargetPath & "': " & sEx.Message, EVENTLOG_ERROR_TYPE, AppName, EventLogEntryType.Error)
         End Try
 
         Return _bLaunched

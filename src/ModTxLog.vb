@@ -36,9 +36,9 @@ Module ModTxLog
             LMRprtClient = New LMClientV1.CardIO
             iReturn = LMRprtClient.SubmitTxLog(sWinUser, sTxLogMode)
             LMRprtClient = Nothing
-            LogEvents("LMCustomAction: LMRprtClient.SubmitTxLog(" + sWinUser + "," + sTxLogMode + ") returns: " + iReturn.ToString, 8, "LogonManagerTools", EventLogEntryType.Information, "Application")
+            LogEvents("LMCustomAction: LMRprtClient.SubmitTxLog(" + sWinUser + "," + sTxLogMode + ") returns: " + iReturn.ToString, EVENTLOG_DEBUG, "LogonManagerTools", EventLogEntryType.Information, "Application")
         Catch ex As Exception
-            LogEvents("WriteTxLog error: " + ex.Message, 1, "LogonManagerTools", EventLogEntryType.Error, "Application")
+            LogEvents("WriteTxLog error: " + ex.Message, EVENTLOG_ERROR_TYPE, "LogonManagerTools", EventLogEntryType.Error, "Application")
             iReturn = -1
         Finally
 

@@ -40,7 +40,7 @@ Class SystemIONamedPipeClient
             nPipeClient.Connect(5000)
             nPipeClient.ReadMode = PipeTransmissionMode.Message
 
-            LogEvents("The named pipe \\.\pipe\" + PipeName + " is connected.", 8, "LogonManagerTools", EventLogEntryType.Information, "Application")
+            LogEvents("The named pipe \\.\pipe\" + PipeName + " is connected.", EVENTLOG_DEBUG, "LogonManagerTools", EventLogEntryType.Information, "Application")
 
             Dim inString As String = ""
             Dim outStream(-1) As Byte
@@ -57,7 +57,7 @@ Class SystemIONamedPipeClient
 
             Length = outStream.Length
             nPipeClient.Write(outStream, 0, Length)
-            LogEvents("Send " + CStr(Length) + " bytes to server: " + sRequestMessage.TrimEnd(ControlChars.NullChar), 9, "LogonManagerTools", EventLogEntryType.Information, "Application")
+            LogEvents("Send " + CStr(Length) + " bytes to server: " + sRequestMessage.TrimEnd(ControlChars.NullChar), EVENTLOG_DETAIL_DEBUG, "LogonManagerTools", EventLogEntryType.Information, "Application")
 
             If Left(sRequestMessage, 7) = "-GETRBL" Then
                 Do
@@ -73,7 +73,7 @@ Class SystemIONamedPipeClient
             End If
 
         Catch ex As Exception
-            LogEvents("The client throws the error: " + ex.Message, 1, "LogonManagerTools", EventLogEntryType.Error, "Application")
+            LogEvents("The client throws the error: " + ex.Message, EVENTLOG_ERROR_TYPE, "LogonManagerTools", EventLogEntryType.Error, "Application")
         Finally
             If Not nPipeClient Is Nothing Then
                 nPipeClient.Close()

@@ -30,9 +30,9 @@ Class SystemIONamedPipeServer
                         PipeTransmissionMode.Message, PipeOptions.None, BufferSize, BufferSize,
                         sPipeSecurity, HandleInheritability.None)
 
-            LogEvents("The named pipe '\\.\pipe\" + PipeName + "' has been created", 8, "LogonManagerTools", EventLogEntryType.Information, "Application")
+            LogEvents("The named pipe '\\.\pipe\" + PipeName + "' has been created", EVENTLOG_DEBUG, "LogonManagerTools", EventLogEntryType.Information, "Application")
 
-            LogEvents("Waiting for the client's connection...", 8, "LogonManagerTools", EventLogEntryType.Information, "Application")
+            LogEvents("Waiting for the client's connection...", EVENTLOG_DEBUG, "LogonManagerTools", EventLogEntryType.Information, "Application")
             Dim bNIn() As Byte
             Dim nInLen As Integer
             Dim nOutLen As Integer
@@ -40,7 +40,7 @@ Class SystemIONamedPipeServer
             While True
                 nPipeServer.WaitForConnection()
                 Try
-                    LogEvents("Client is connected.", 8, "LogonManagerTools", EventLogEntryType.Information, "Application")
+                    LogEvents("Client is connected.", EVENTLOG_DEBUG, "LogonManagerTools", EventLogEntryType.Information, "Application")
 
                     Dim sInBuffer As String
 
@@ -79,7 +79,7 @@ Class SystemIONamedPipeServer
 
                     sInBuffer = Encoding.Unicode.GetString(bNIn).TrimEnd(ControlChars.NullChar)
 
-                    LogEvents("Receive " + CStr(byteInBuffer.Length) + " bytes from client: " + sInBuffer, 8, "LogonManagerTools", EventLogEntryType.Information, "Application")
+                    LogEvents("Receive " + CStr(byteInBuffer.Length) + " bytes from client: " + sInBuffer, EVENTLOG_DEBUG, "LogonManagerTools", EventLogEntryType.Information, "Application")
 
                     nResult = PerformCustomAction(sInBuffer, bInBuffer, outBuffer)
 
@@ -89,13 +89,13 @@ Class SystemIONamedPipeServer
                         nPipeServer.WaitForPipeDrain()
                     End If
                 Catch ex As Exception
-                    LogEvents("The server throws the error: " + ex.Message, 1, "LogonManagerTools", EventLogEntryType.Error, "Application")
+                    LogEvents("The server throws the error: " + ex.Message, EVENTLOG_ERROR_TYPE, "LogonManagerTools", EventLogEntryType.Error, "Application")
                 End Try
                 nPipeServer.Disconnect()
             End While
 
         Catch ex As Exception
-            LogEvents("The server throws the error: " + ex.Message, 1, "LogonManagerTools", EventLogEntryType.Error, "Application")
+            LogEvents("The server throws the error: " + ex.Message, EVENTLOG_ERROR_TYPE, "LogonManagerTools", EventLogEntryType.Error, "Application")
         End Try
 
         If Not nPipeServer Is Nothing Then
