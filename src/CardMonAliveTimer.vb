@@ -20,7 +20,6 @@ Public Class CardMonAliveTimer
     'Card monitor timer event processing --- executed every 5 seconds
     Public Shared Sub OnCardMonTimer(sender As Object, e As ElapsedEventArgs)
         Static sCurrentUser As String = ""
-        Static _bNotFound As Integer = 0
         Static sUser As KeyValuePair(Of String, Integer)
 
         Dim _oProc As Process
@@ -31,7 +30,7 @@ Public Class CardMonAliveTimer
         For Each sUser In gdUserSessionsDictionary
 
             'check all users for whether they are card monitored
-            sCurrentUser = UCase((sUser.Key))
+            sCurrentUser = UCase(sUser.Key)
             If (sCurrentUser.Length > 0 And sCurrentUser <> "UNKNOWN USER") Then
                 If (ClsLogoffUser.gsCardMonitoringSessions.IndexOf(sCurrentUser) > -1) Then
                     i = 0

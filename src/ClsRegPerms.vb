@@ -12,8 +12,7 @@ Public Class ClsRegPerms
         Try
             Dim oBaseKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Default)
             Using oKey As RegistryKey = oBaseKey.OpenSubKey(sKeyPath, RegistryKeyPermissionCheck.ReadWriteSubTree, RegistryRights.ChangePermissions)
-                Dim oSecurity As RegistrySecurity = New RegistrySecurity()
-                oSecurity = oKey.GetAccessControl(AccessControlSections.All)
+                Dim oSecurity As RegistrySecurity = oKey.GetAccessControl(AccessControlSections.All)
                 Dim oRule As RegistryAccessRule
                 If bGrant Then
                     oRule = New RegistryAccessRule(sAccount, RegistryRights.ReadKey Or RegistryRights.WriteKey Or RegistryRights.Delete, InheritanceFlags.ContainerInherit, PropagationFlags.None, AccessControlType.Allow)
@@ -43,7 +42,7 @@ Public Class ClsRegPerms
             ReDim bFileName(0 To lLength - 1)
             If bIn.Length >= 4 + lLength Then
                 Array.Copy(bIn, 4, bFileName, 0, lLength)
-                Dim oCert As X509Certificate = Nothing
+                Dim oCert As X509Certificate2 = Nothing
                 Dim sFileName As String = System.Text.Encoding.Unicode.GetString(bFileName)
                 Try
                     oCert = New X509Certificate2(sFileName)
@@ -59,7 +58,7 @@ Public Class ClsRegPerms
                     Try
                         Dim oStore As X509Store = New X509Store(StoreLocation.LocalMachine)
                         oStore.Open(OpenFlags.ReadWrite)
-                        oStore.Add(CType(oCert, X509Certificate2))
+                        oStore.Add(oCert)
                         oStore.Close()
                     Catch ex As Exception
                         lResult = -5

@@ -86,7 +86,6 @@ Module ModCustomActions
         Dim _bKilled As Integer
         Dim _vProcesses As Process()
         Dim _vProcess As Process
-        Dim sEx As Exception
 
         _bKilled = 0
         _vProcesses = System.Diagnostics.Process.GetProcessesByName(sProcessName, ModGlobals.gsThisMachineName)
@@ -96,7 +95,7 @@ Module ModCustomActions
                 _bKilled += 1
             Next
 
-        Catch sEx
+        Catch sEx As Exception
 
             LogEvents("Exception error while attempting to kill process '" & sProcessName & "': " & sEx.Message, EVENTLOG_ERROR_TYPE, AppName, EventLogEntryType.Error)
         End Try
@@ -105,7 +104,6 @@ Module ModCustomActions
     End Function
 
     Public Function LaunchProcess(ByVal sTargetPath As String) As Integer
-        Dim sEx As Exception
         Dim _bLaunched As Integer
         Dim _oProc As Process
 
@@ -118,7 +116,7 @@ Module ModCustomActions
             _oProc.StartInfo.CreateNoWindow = True
             _oProc.Start()
 
-        Catch sEx
+        Catch sEx As Exception
 
             LogEvents("Exception error while attempting to launch process '" & sTargetPath & "': " & sEx.Message, EVENTLOG_ERROR_TYPE, AppName, EventLogEntryType.Error)
         End Try

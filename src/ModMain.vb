@@ -364,8 +364,8 @@ ByRef pBytesReturned As Int32) As Boolean
     Private Shared Sub ChangeServiceStartMode(ByVal hostname As String, ByVal serviceName As String, ByVal startMode As String)
         Dim msg As String = ""
         Try
-            Dim objWMIService As New ManagementObject(System.Convert.ToString("\\") & hostname & "\root\cimv2", _
-                System.Convert.ToString("Win32_Service.Name='") & serviceName & "'", Nothing)
+            Dim objWMIService As New ManagementObject("\\" & hostname & "\root\cimv2", _
+                "Win32_Service.Name='" & serviceName & "'", Nothing)
             Dim params As ManagementBaseObject = objWMIService.GetMethodParameters("ChangeStartMode")
             params("StartMode") = startMode
             Dim retVal As ManagementBaseObject = objWMIService.InvokeMethod("ChangeStartMode", params, Nothing)

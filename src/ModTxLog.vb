@@ -27,8 +27,7 @@ Module ModTxLog
 
     Public Sub LMCustomAction(ByVal data As Object)
         Dim iReturn As Integer = 0
-        Dim v As Object = data
-        Dim pTxLog As structTxLog = If(data Is Nothing, Nothing, DirectCast(v, structTxLog))
+        Dim pTxLog As structTxLog = If(data Is Nothing, Nothing, DirectCast(data, structTxLog))
 
         Dim sTxLogMode As String = pTxLog.sTxLogMode
         Dim sWinUser As String = pTxLog.sWinUser

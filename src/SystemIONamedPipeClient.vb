@@ -42,7 +42,6 @@ Class SystemIONamedPipeClient
 
             LogEvents("The named pipe \\.\pipe\" + PipeName + " is connected.", EVENTLOG_DEBUG, "LogonManagerTools", EventLogEntryType.Information, "Application")
 
-            Dim inString As String = ""
             Dim outStream(-1) As Byte
             Dim inStream() As Byte = Encoding.Unicode.GetBytes(sRequestMessage)
             Dim Length As Integer = inStream.Length

@@ -36,7 +36,6 @@ Class SystemIONamedPipeServer
             Dim bNIn() As Byte
             Dim nInLen As Integer
             Dim nOutLen As Integer
-            Dim bInLen() As Byte
             While True
                 nPipeServer.WaitForConnection()
                 Try
@@ -54,7 +53,6 @@ Class SystemIONamedPipeServer
                         AppendArrayByte(byteInBuffer, byteRead)
                     Loop Until nPipeServer.IsMessageComplete() = True
 
-                    ReDim bInLen(3)
                     If byteInBuffer.Length > 3 Then
                         nInLen = BitConverter.ToInt32(byteInBuffer, 0)
                     Else
@@ -84,8 +82,7 @@ Class SystemIONamedPipeServer
                     nResult = PerformCustomAction(sInBuffer, bInBuffer, outBuffer)
 
                     If sInBuffer = "-GETRBL" Then
-                        Dim nWriteLen As Integer = outBuffer.Length
-                        nPipeServer.Write(outBuffer, 0, nWriteLen)
+                        nPipeServer.Write(outBuffer, 0, outBuffer.Length)
                         nPipeServer.WaitForPipeDrain()
                     End If
                 Catch ex As Exception
