@@ -20,17 +20,17 @@ Public Class CardMonAliveTimer
     'Card monitor timer event processing --- executed every 5 seconds
     Public Shared Sub OnCardMonTimer(sender As Object, e As ElapsedEventArgs)
         Static sCurrentUser As String = ""
-        Static sUser As KeyValuePair(Of String, Integer)
+        Static tUser As KeyValuePair(Of String, Integer)
 
         Dim _oProc As Process
         Static i As Integer = 0
         Static _sCardMonUser As String = ""
 
         'enumerate through all of the current users
-        For Each sUser In gdUserSessionsDictionary
+        For Each tUser In gdUserSessionsDictionary
 
             'check all users for whether they are card monitored
-            sCurrentUser = UCase(sUser.Key)
+            sCurrentUser = UCase(tUser.Key)
             If (sCurrentUser.Length > 0 And sCurrentUser <> "UNKNOWN USER") Then
                 If (ClsLogoffUser.gsCardMonitoringSessions.IndexOf(sCurrentUser) > -1) Then
                     i = 0

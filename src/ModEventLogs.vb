@@ -6,13 +6,13 @@ Module ModEventLogs
     Public Const AppName As String = "LogonManagerTools"
 
     'Public interface for writing event messages
-    Public Function LogEvents(ByVal sEntry As String, ByVal lSeverityLevel As Integer, Optional ByVal sAppName As String = "VB.NET Application", Optional ByVal iEventType As EventLogEntryType = EventLogEntryType.Information, Optional ByVal bLogName As String = "Application") As Boolean
+    Public Function LogEvents(ByVal sEntry As String, ByVal lSeverityLevel As Integer, Optional ByVal sAppName As String = "VB.NET Application", Optional ByVal iEventType As EventLogEntryType = EventLogEntryType.Information, Optional ByVal sLogName As String = "Application") As Boolean
 
         If lSeverityLevel <= 1 Then
             'only log errors or less
 
             'ALWAYS prepend date and time!
-            Return WriteToEventLog(DateTime.Now.ToLongTimeString & ": " & sEntry, sAppName, iEventType, bLogName)
+            Return WriteToEventLog(DateTime.Now.ToLongTimeString & ": " & sEntry, sAppName, iEventType, sLogName)
         End If
 
     End Function

@@ -33,9 +33,9 @@ Class SystemIONamedPipeServer
             LogEvents("The named pipe '\\.\pipe\" + PipeName + "' has been created", EVENTLOG_DEBUG, "LogonManagerTools", EventLogEntryType.Information, "Application")
 
             LogEvents("Waiting for the client's connection...", EVENTLOG_DEBUG, "LogonManagerTools", EventLogEntryType.Information, "Application")
-            Dim bNIn() As Byte
-            Dim nInLen As Integer
-            Dim nOutLen As Integer
+            Dim bCommand() As Byte
+            Dim nCommandLen As Integer
+            Dim nBlobLen As Integer
             While True
                 nPipeServer.WaitForConnection()
                 Try
@@ -54,28 +54,28 @@ Class SystemIONamedPipeServer
                     Loop Until nPipeServer.IsMessageComplete() = True
 
                     If byteInBuffer.Length > 3 Then
-                        nInLen = BitConverter.ToInt32(byteInBuffer, 0)
+                        nCommandLen = BitConverter.ToInt32(byteInBuffer, 0)
                     Else
-                        nInLen = 0
+                        nCommandLen = 0
                     End If
-                    If nInLen < 0 OrElse nInLen > byteInBuffer.Length - 8 Then
-                        nInLen = 0
+                    If nCommandLen < 0 OrElse nCommandLen > byteInBuffer.Length - 8 Then
+                        nCommandLen = 0
                     End If
-                    ReDim bNIn(nInLen - 1)
-                    Array.Copy(byteInBuffer, 4, bNIn, 0, nInLen)
+                    ReDim bCommand(nCommandLen - 1)
+                    Array.Copy(byteInBuffer, 4, bCommand, 0, nCommandLen)
 
-                    If byteInBuffer.Length > 4 + nInLen + 3 Then
-                        nOutLen = BitConverter.ToInt32(byteInBuffer, 4 + nInLen)
+                    If byteInBuffer.Length > 4 + nCommandLen + 3 Then
+                        nBlobLen = BitConverter.ToInt32(byteInBuffer, 4 + nCommandLen)
                     Else
-                        nOutLen = 0
+                        nBlobLen = 0
                     End If
-                    If nOutLen < 0 OrElse nOutLen > byteInBuffer.Length - 8 - nInLen Then
-                        nOutLen = 0
+                    If nBlobLen < 0 OrElse nBlobLen > byteInBuffer.Length - 8 - nCommandLen Then
+                        nBlobLen = 0
                     End If
-                    ReDim bInBuffer(nOutLen - 1)
-                    Array.Copy(byteInBuffer, 4 + nInLen + 4, bInBuffer, 0, nOutLen)
+                    ReDim bInBuffer(nBlobLen - 1)
+                    Array.Copy(byteInBuffer, 4 + nCommandLen + 4, bInBuffer, 0, nBlobLen)
 
-                    sInBuffer = Encoding.Unicode.GetString(bNIn).TrimEnd(ControlChars.NullChar)
+                    sInBuffer = Encoding.Unicode.GetString(bCommand).TrimEnd(ControlChars.NullChar)
 
                     LogEvents("Receive " + CStr(byteInBuffer.Length) + " bytes from client: " + sInBuffer, EVENTLOG_DEBUG, "LogonManagerTools", EventLogEntryType.Information, "Application")
 
